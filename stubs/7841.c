@@ -98,7 +98,7 @@ int CanSendMsg(int handle, CAN_PACKET *packet)
         clock_gettime(CLOCK_MONOTONIC, &now);
         *in = *packet;
         memset(in->data + n, 0, 8 - n);
-        in->time = (now.tv_sec * 1000 + now.tv_nsec / 1000000);
+        in->time = now.tv_sec * 1000 + now.tv_nsec / 1000000;
         other->reg[STATUS] |= 1;
         interrupt(other, 0);
         signal_event(other->rxEvent);
