@@ -10,7 +10,7 @@ Module Pci7841
     Structure CAN_PACKET
         Dim CAN_ID As Integer
         Dim rtr As Byte
-        Dim len_Renamed As Byte
+        Dim len As Byte
         ''' <summary>
         ''' Eight separate bytes keep the data inline in the structure. An array field would be a
         ''' reference, not eight bytes.

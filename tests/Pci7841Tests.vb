@@ -31,9 +31,9 @@ Public Class Pci7841Tests
 
     <Fact>
     Public Sub SendsFramesToTheOtherPort()
-        Dim frame As New CAN_PACKET With {.CAN_ID = &H123, .rtr = 1, .len_Renamed = 2, .data0 = 1, .data1 = 2, .data2 = 3}, r As CAN_PACKET
+        Dim frame As New CAN_PACKET With {.CAN_ID = &H123, .rtr = 1, .len = 2, .data0 = 1, .data1 = 2, .data2 = 3}, r As CAN_PACKET
         Assert.Equal({0, 0, 2, 0}, {CanSendMsg(h0, frame), CanSendMsg(h0, New CAN_PACKET), CanGetRcvCnt(h1), CanRcvMsg(h1, r)})
-        Assert.Equal({&H123, 1, 2, 1, 2, 0}, {r.CAN_ID, r.rtr, r.len_Renamed, r.data0, r.data1, r.data2})
+        Assert.Equal({&H123, 1, 2, 1, 2, 0}, {r.CAN_ID, r.rtr, r.len, r.data0, r.data1, r.data2})
         Assert.NotEqual(0, r.time)
         CanClearRxBuffer(h1)
         Assert.Equal({0, Error_Receive_Message}, {CanGetRcvCnt(h1), CanRcvMsg(h1, r)})
