@@ -1,4 +1,3 @@
-Imports Microsoft.Win32.SafeHandles
 Module Module1
 
     ''' <summary>
